@@ -1,0 +1,43 @@
+Imports System.Text
+
+Public Class PhoneNumber
+    Public Function getPhoneNumber() As String
+        Dim tapiObj As New OpenNETCF.Tapi.Tapi
+        tapiObj.Initialize()
+        Dim CEMobilePhone As Integer = -1
+        Dim CEDeviceHash As New Hashtable
+        Dim i As Integer = 0
+        Dim tmpPhoneFromTAPI As String = ""
+        For i = 0 To tapiObj.NumDevices - 1
+            Dim dc As OpenNETCF.Tapi.LINEDEVCAPS = New OpenNETCF.Tapi.LINEDEVCAPS(1024)
+            dc.Store()
+            Dim dwVersion As Integer = tapiObj.NegotiateVersion(i)
+            Dim resultC As Integer = OpenNETCF.Tapi.NativeTapi.lineGetDevCaps(tapiObj.hLineApp, i, dwVersion, 0, dc.Data)
+            If resultC >= 0 Then
+                If resultC = -2147483571 Then
+                    dc.Data = New Byte(dc.dwNeededSize) {}
+                    resultC = OpenNETCF.Tapi.NativeTapi.lineGetDevCaps(tapiObj.hLineApp, i, dwVersion, 0, dc.Data)
+                End If
+                dc.Load()
+                If (dc Is Nothing = False) And (dc.ProviderName = "Cellular TAPI Service Provider") Then
+                    Dim ac As OpenNETCF.Tapi.LINEADDRESSCAPS = New OpenNETCF.Tapi.LINEADDRESSCAPS(1024)
+                    ac.Store()
+                    Dim resultA As Integer = OpenNETCF.Tapi.NativeTapi.lineGetAddressCaps(tapiObj.hLineApp, i, 0, dwVersion, 0, ac.Data)
+                    ac.Load()
+                    tmpPhoneFromTAPI = System.Text.Encoding.Unicode.GetString(ac.Data, ac.dwAddressOffset, ac.dwAddressSize)
+                    ac = Nothing
+                    CEMobilePhone = i
+                    Exit For
+                End If
+            End If
+        Next
+        tapiObj.Shutdown()
+        Dim strRetVal As String = ""
+        For i = 0 To tmpPhoneFromTAPI.Length - 1
+            If Char.IsDigit(tmpPhoneFromTAPI(i)) Then
+                strRetVal = strRetVal + tmpPhoneFromTAPI(i)
+            End If
+        Next
+        Return strRetVal
+    End Function
+End Class
