@@ -123,7 +123,7 @@ Public Class Skin
     Dim i As Integer
 
     currentSkinName = skinName
-    currentSkinPath = appPath & "\Skins\" & currentSkinName & "\"
+    currentSkinPath = System.IO.Path.Combine(appPath, "Skins", currentSkinName) & System.IO.Path.DirectorySeparatorChar
 
     Try
       Me.fullSkinFilename = Me.currentSkinPath & currentSkinName & ".cfg"

@@ -741,7 +741,7 @@ Public Class TapeGUI
                     getComboPatientName().Text = author
                 End If
             End If
-            displayFilename = currentTape.filenameOnly()
+            displayFilename = currentTape.filenameOnly
             If Not getTextFilename() Is Nothing Then
                 getTextFilename().Text = displayFilename
             End If
@@ -1188,7 +1188,7 @@ Public Class TapeGUI
         Dim attachmentString, emailTo, emailSubject, emailBody As String
         Dim tapeFileToEmail As String
 
-        tapeFileToEmail = currentTape.filename()
+        tapeFileToEmail = currentTape.filename
 
         Me.emptyRecorder()
 
