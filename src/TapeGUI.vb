@@ -1188,9 +1188,8 @@ Public Class TapeGUI
         Dim attachmentString, emailTo, emailSubject, emailBody As String
         Dim tapeFileToEmail As String
 
-        tapeFileToEmail = currentTape.filename
-
         Me.emptyRecorder()
+        tapeFileToEmail = audioFileAttachment
 
         Dim arguments As String
         Const q = """"c
