@@ -10,7 +10,7 @@ build:
 	dotnet build stubs/tmail/tmail.vbproj
 
 test: build
-	cd $(OUT) && MONO_REGISTRY_PATH=$$(mktemp -d) xvfb-run -a mono $(XUNIT) welrolixbase.Tests.dll -noshadow
+	cd $(OUT) && MONO_REGISTRY_PATH=$$(mktemp -d) xvfb-run -a mono $(XUNIT) welrolixbase.Tests.dll -noshadow -noappdomain
 
 run:
 	mkdir -p $(OUT)/audio

@@ -177,10 +177,6 @@ Public Class IniFile
 
     Private Const BACKUP_FILES As String = "backup"
     Private Const BACKUP_DAYS As String = "backupDays"
-    ''' <summary>
-    ''' fileExists is checked once, for this path only. Later swaps of iniFile to a side file do not
-    ''' update it.
-    ''' </summary>
     Public Sub New(ByVal aFile As String, ByVal anAppPath As String)
         Dim uFile As New FileInfo(aFile)
         iniFile = aFile
@@ -202,7 +198,7 @@ Public Class IniFile
         returnValue = defaultValue
 
         sectionHeader = "[" & sectionName & "]"
-        If Not fileExists Then
+        If Not File.Exists(iniFile) Then
             Return defaultValue
         End If
 

@@ -15,6 +15,7 @@ Public Class SendQueueForm
         aTapeGUI = atg
         Text = "Send queue"
         entryList.SetBounds(4, 4, 232, 150)
+        entryList.HorizontalScrollbar = True
         sendStatus.SetBounds(4, 158, 232, 18)
         progBar.SetBounds(4, 178, 232, 16)
         Dim suspendButton As New Forms.Button

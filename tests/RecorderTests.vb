@@ -64,6 +64,106 @@ Public Class RecorderTests
         aForm.Close()
     End Sub
 
+    Private Shared Sub setDemoDays(ByVal days As Integer)
+        Dim demoKey As OpenNETCF.Win32.RegistryKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey(OpusRegister.REGISTRATION_KEY)
+        demoKey.SetValue(OpusRegister.DEMO_DAYS_REMAINING_PARAMETER, days)
+        demoKey.SetValue(OpusRegister.DEMO_LAST_DATE_USED_PARAMETER, DateTime.Now.Ticks.ToString())
+        demoKey.Close()
+    End Sub
+
+    <Fact>
+    Public Sub theRecorderOpensOnlyInTheDemoPeriodOrOnARegisteredDevice()
+        Dim appPath As String = newAppFolder()
+        Try
+            setDemoDays(0)
+            Using closer As New DialogCloser
+                Assert.Null(RecorderForm.openRecorder(appPath, False))
+                Assert.Equal(1, closer.closed)
+            End Using
+            setDemoDays(5)
+            File.WriteAllText(Path.Combine(appPath, "VoiceWave.ini"), "[VoiceWave]" & vbLf & "dms=1" & vbLf)
+            Using closer As New DialogCloser
+                Assert.Null(RecorderForm.openRecorder(appPath, False))
+                Assert.Equal(1, closer.closed)
+            End Using
+        Finally
+            setDemoDays(OpusRegister.MAX_DEMO_DAYS)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub rewindFastForwardAndTheThumbMoveThroughTheTape()
+        Dim aForm As RecorderForm = openRecorder(newAppFolder())
+        recordNew(aForm, 2500)
+        Dim gui As TapeGUI = tapeGUIOf(aForm)
+        click(aForm.getRewindPictureBox)
+        Assert.True(gui.isRewinding())
+        pump(2000)
+        Assert.Equal("Stopped 00:00 / 00:02", aForm.getStatusLabel.Text)
+        click(aForm.getFFPictureBox)
+        Assert.True(gui.isForwarding())
+        pump(2000)
+        Assert.Equal("Stopped 00:02 / 00:02", aForm.getStatusLabel.Text)
+
+        Dim track As Forms.Control = aForm.getSliderLabel
+        Dim thumb As Forms.PictureBox = aForm.getThumbPictureBox
+        raise(thumb, "OnMouseDown", New Forms.MouseEventArgs(Forms.MouseButtons.Left, 1, 0, 0, 0))
+        Assert.Same(aForm.getSkin.sliderButtonTapImage, thumb.Image)
+        raise(thumb, "OnMouseMove", New Forms.MouseEventArgs(Forms.MouseButtons.Left, 0, track.Left + track.Width \ 2 - thumb.Left, 0, 0))
+        raise(thumb, "OnMouseUp", New Forms.MouseEventArgs(Forms.MouseButtons.Left, 1, 0, 0, 0))
+        Assert.Same(aForm.getSkin.sliderButtonImage, thumb.Image)
+        Assert.Equal("Stopped 00:01 of 00:02", aForm.getStatusLabel.Text)
+        click(aForm.getPlayPictureBox)
+        pump(400)
+        Assert.StartsWith("Playing 00:01 / 00:02", aForm.getStatusLabel.Text)
+        aForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub insertRecordingRecordsOverTheTapeFromTheThumb()
+        Dim aForm As RecorderForm = openRecorder(newAppFolder())
+        recordNew(aForm, 3200)
+        Dim thumb As Forms.PictureBox = aForm.getThumbPictureBox
+        raise(thumb, "OnMouseDown", New Forms.MouseEventArgs(Forms.MouseButtons.Left, 1, 0, 0, 0))
+        raise(thumb, "OnMouseMove", New Forms.MouseEventArgs(Forms.MouseButtons.Left, 0, aForm.getSliderLabel.Left - thumb.Left, 0, 0))
+        raise(thumb, "OnMouseUp", New Forms.MouseEventArgs(Forms.MouseButtons.Left, 1, 0, 0, 0))
+        click(aForm.getStopPictureBox)
+        Assert.Same(aForm.getSkin.recordInsertButtonDownImage, aForm.getStopPictureBox.Image)
+        Assert.StartsWith("Recording", aForm.getStatusLabel.Text)
+        pump(1300)
+        click(aForm.getStopPictureBox)
+        Assert.Equal("Stopped 00:01 / 00:03", aForm.getStatusLabel.Text)
+        aForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub thePatientListComesFromPatientIniAndATypedIDIsKept()
+        Dim appPath As String = newAppFolder()
+        File.WriteAllText(Path.Combine(appPath, "patient.ini"), "P1;Anna Berg" & vbLf & "P2;Carl Dahl" & vbLf)
+        Dim aForm As RecorderForm = openRecorder(appPath)
+        Assert.Equal(New Object() {"P1", "P2"}, aForm.getComboPatientID.Items.Cast(Of Object).ToArray())
+        Assert.Equal(New Object() {"Anna Berg", "Carl Dahl"}, aForm.getComboPatientName.Items.Cast(Of Object).ToArray())
+        aForm.getComboPatientID.Text = "P77"
+        raise(aForm.getComboPatientID, "OnLeave", EventArgs.Empty)
+        Assert.Contains("P77", aForm.getIniFile.patientIDS)
+        Assert.Contains("PatientID1=P77", File.ReadAllText(Path.Combine(appPath, "VoiceWave.ini")))
+        aForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub theStatusIsInFrenchWhenTheLanguageIs2()
+        Dim appPath As String = newAppFolder()
+        File.WriteAllText(Path.Combine(appPath, "VoiceWave.ini"), "[VoiceWave]" & vbLf & "language=2" & vbLf)
+        Dim aForm As RecorderForm = openRecorder(appPath)
+        commandButton(aForm, "New").PerformClick()
+        click(aForm.getRecordPictureBox)
+        pump(1600)
+        Assert.StartsWith("Enregistrement 00:01 / 00:01", aForm.getStatusLabel.Text)
+        click(aForm.getRecordPictureBox)
+        Assert.StartsWith("Arrêt", aForm.getStatusLabel.Text)
+        aForm.Close()
+    End Sub
+
     <Fact>
     Public Sub aSkinWithoutItsCfgIsRejectedWithThePath()
         Dim appPath As String = newAppFolder()

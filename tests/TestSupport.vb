@@ -6,12 +6,12 @@
 ''' </summary>
 Public Module TestSupport
 
-    Public ReadOnly buildPath As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly buildPath As String = Path.GetDirectoryName(GetType(TestSupport).Assembly.Location)
 
     Public Function newAppFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "recorder" & Guid.NewGuid().ToString("N"))
         For Each aFile As String In Directory.GetFiles(Path.Combine(buildPath, "Skins"), "*", SearchOption.AllDirectories)
-            Dim target As String = folder & aFile.Substring(buildPath.TrimEnd("/"c).Length)
+            Dim target As String = folder & aFile.Substring(buildPath.Length)
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             File.Copy(aFile, target)
         Next

@@ -4,7 +4,7 @@ Namespace Diagnostics
 
     Public Class Process
         Public Shared Function Start(ByVal fileName As String, ByVal arguments As String) As System.Diagnostics.Process
-            Dim besideProgram As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fileName)
+            Dim besideProgram As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(GetType(Process).Assembly.Location), fileName)
             If System.IO.File.Exists(besideProgram) Then
                 fileName = besideProgram
             End If

@@ -178,16 +178,22 @@ static int tape_write(tape *t)
 
 static int16_t *mic;
 static size_t mic_n, mic_i;
-static int mic_loaded;
+static char *mic_file;      /* the $RCDRCE_MIC_WAV that mic holds */
+
+/* At the start of each recording: (re)load the microphone when $RCDRCE_MIC_WAV has changed. */
+static void mic_open(void)
+{
+    const char *f = getenv("RCDRCE_MIC_WAV");
+    wavinfo w;
+    if (!f) f = "";
+    if (mic_file && !strcmp(f, mic_file)) return;
+    free(mic); mic = NULL; mic_n = mic_i = 0;
+    free(mic_file); mic_file = strdup(f);
+    if (*f && wav_read(f, &w) == 0) { mic = w.smp; mic_n = w.n; free(w.text); }
+}
 
 static int16_t mic_next(void)
 {
-    if (!mic_loaded) {
-        const char *f = getenv("RCDRCE_MIC_WAV");
-        wavinfo w;
-        mic_loaded = 1;
-        if (f && *f && wav_read(f, &w) == 0) { mic = w.smp; mic_n = w.n; free(w.text); }
-    }
     if (!mic_n) return 0;
     if (mic_i >= mic_n) mic_i = 0;
     return mic[mic_i++];
@@ -341,7 +347,7 @@ intptr_t SETUPACTION(intptr_t h, intptr_t action, intptr_t hwnd)
         t->action = action;
         t->t0 = now_ns();
         t->done = 0;
-        if (action == ACT_RECORD) t->session = 0;
+        if (action == ACT_RECORD) { t->session = 0; mic_open(); }
     }
     return put(0);
 }
@@ -517,7 +523,13 @@ intptr_t getFreeDiskSpaceForDirectory(const char *dir)
     return (intptr_t)((unsigned long long)s.f_bavail * s.f_frsize / (1024 * 1024));
 }
 
-intptr_t SetMicVolume(intptr_t percent) { mic_volume = (int)percent; return 0; }
+/* The mixer takes levels 0..100 only; others fail with CANNOT_SET_MIC_VOLUME (5). */
+intptr_t SetMicVolume(intptr_t percent)
+{
+    if (percent < 0 || percent > 100) return 5;
+    mic_volume = (int)percent;
+    return 0;
+}
 intptr_t numMixerDevices(void) { return 1; }
 int ConnectionMgrConnect(void) { return 1; }
 int ConnectionMgrDisconnect(void) { return 1; }
