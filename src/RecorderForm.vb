@@ -81,7 +81,6 @@ Public Class RecorderForm
             aSmartphoneGUI = New TapeGUISmartphone(Me)
             aSmartphoneGUI.highlightRecordButton()
             aTapeGUI = aSmartphoneGUI
-            KeyPreview = True
         Else
             aTapeGUI = New TapeGUI(Me)
         End If
@@ -308,21 +307,24 @@ Public Class RecorderForm
         aTapeGUI.thumbMouseUp()
     End Sub
 
-    Protected Overrides Sub OnKeyDown(ByVal e As Forms.KeyEventArgs)
+    ''' <summary>
+    ''' On the Smartphone the keypad drives the recorder before any control sees the key.
+    ''' </summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Forms.Message, ByVal keyData As Forms.Keys) As Boolean
         If aSmartphoneGUI IsNot Nothing Then
-            If e.KeyCode = Forms.Keys.Left Then
+            If keyData = Forms.Keys.Left Then
                 aSmartphoneGUI.moveHighlightLeft()
-            ElseIf e.KeyCode = Forms.Keys.Right Then
+                Return True
+            ElseIf keyData = Forms.Keys.Right Then
                 aSmartphoneGUI.moveHighlightRight()
-            ElseIf e.KeyCode = Forms.Keys.Enter Then
+                Return True
+            ElseIf keyData = Forms.Keys.Enter Then
                 aSmartphoneGUI.pressActionButton()
-            Else
-                Return
+                Return True
             End If
-            e.Handled = True
         End If
-        MyBase.OnKeyDown(e)
-    End Sub
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
 
     Private Sub patientIDLeave(ByVal sender As Object, ByVal e As EventArgs)
         Dim aPatientID As String = Trim(comboPatientID.Text)

@@ -42,24 +42,32 @@ Public Class RecorderTests
         aForm.Close()
     End Sub
 
+    ''' <summary>
+    ''' Hands a key-down message to the window as the message loop does.
+    ''' </summary>
+    Private Shared Sub pressKey(ByVal aForm As RecorderForm, ByVal key As Forms.Keys)
+        Const WM_KEYDOWN As Integer = &H100
+        Assert.True(aForm.PreProcessMessage(Forms.Message.Create(aForm.Handle, WM_KEYDOWN, New IntPtr(key), IntPtr.Zero)))
+    End Sub
+
     <Fact>
     Public Sub theSmartphoneKeysMoveTheHighlightAndPressIt()
         Dim aForm As RecorderForm = openRecorder(newAppFolder(), True)
         Dim gui As TapeGUISmartphone = tapeGUIOf(aForm)
         Dim rightOrder As Func(Of Boolean)() = {AddressOf gui.isPlayHilighted, AddressOf gui.isRewindHilighted, AddressOf gui.isFFHilighted, AddressOf gui.isRecordHilighted}
         For Each isHighlighted As Func(Of Boolean) In rightOrder
-            raise(aForm, "OnKeyDown", New Forms.KeyEventArgs(Forms.Keys.Right))
+            pressKey(aForm, Forms.Keys.Right)
             Assert.True(isHighlighted())
         Next
         Dim leftOrder As Func(Of Boolean)() = {AddressOf gui.isFFHilighted, AddressOf gui.isRewindHilighted, AddressOf gui.isPlayHilighted, AddressOf gui.isRecordHilighted}
         For Each isHighlighted As Func(Of Boolean) In leftOrder
-            raise(aForm, "OnKeyDown", New Forms.KeyEventArgs(Forms.Keys.Left))
+            pressKey(aForm, Forms.Keys.Left)
             Assert.True(isHighlighted())
         Next
-        raise(aForm, "OnKeyDown", New Forms.KeyEventArgs(Forms.Keys.Enter))
+        pressKey(aForm, Forms.Keys.Enter)
         Assert.True(gui.isRecording())
         Assert.True(gui.isRecordHilighted())
-        raise(aForm, "OnKeyDown", New Forms.KeyEventArgs(Forms.Keys.Enter))
+        pressKey(aForm, Forms.Keys.Enter)
         Assert.False(gui.isRecording())
         aForm.Close()
     End Sub
