@@ -10,7 +10,6 @@ Imports System.Collections
 Public Class IniFile
 
     Private iniFile As String
-    Private fileExists As Boolean
     Private appPath As String
 
     Private ERROR_SUCCESS As IntPtr = 0&
@@ -178,9 +177,7 @@ Public Class IniFile
     Private Const BACKUP_FILES As String = "backup"
     Private Const BACKUP_DAYS As String = "backupDays"
     Public Sub New(ByVal aFile As String, ByVal anAppPath As String)
-        Dim uFile As New FileInfo(aFile)
         iniFile = aFile
-        fileExists = uFile.Exists
         appPath = anAppPath
     End Sub 'New
     ''' <summary>
