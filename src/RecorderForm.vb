@@ -132,9 +132,9 @@ Public Class RecorderForm
             place(lblSlider, .lblSliderX, .lblSliderY + .sliderButtonHeight \ 4, .tapeX + .tapeWidth - .lblSliderX, .sliderButtonHeight \ 2)
             lblSlider.BackColor = Color.FromArgb(.sliderBackgroundColor)
 
-            AddHandler placeCommand("New", .pbNewX, .pbNewY).Click, AddressOf newClick
-            AddHandler placeCommand("Close", .pbCloseX, .pbCloseY).Click, AddressOf closeClick
-            AddHandler placeCommand("Email", .pbEmailX, .pbEmailY).Click, AddressOf emailClick
+            AddHandler placeCommand("New", .pbNewX, .pbNewY).Click, Sub() aTapeGUI.insertFile("")
+            AddHandler placeCommand("Close", .pbCloseX, .pbCloseY).Click, Sub() aTapeGUI.close()
+            AddHandler placeCommand("Email", .pbEmailX, .pbEmailY).Click, Sub() aTapeGUI.emailIt()
             place(lblStatus, .labelStatusX, .labelStatusY, .tapeX + .tapeWidth - .labelStatusX, 16)
 
             Dim fieldPanel As New Forms.Panel
@@ -157,14 +157,14 @@ Public Class RecorderForm
         End With
         pbThumb.BringToFront()
 
-        AddHandler pbRecord.Click, AddressOf recordClick
-        AddHandler pbStop.Click, AddressOf stopClick
-        AddHandler pbPlay.Click, AddressOf playClick
-        AddHandler pbRewind.Click, AddressOf rewindClick
-        AddHandler pbFF.Click, AddressOf ffClick
-        AddHandler pbThumb.MouseDown, AddressOf thumbDown
+        AddHandler pbRecord.Click, Sub() aTapeGUI.pressRecordButton()
+        AddHandler pbStop.Click, Sub() aTapeGUI.pressRecordInsertButton()
+        AddHandler pbPlay.Click, Sub() aTapeGUI.pressPlayButton()
+        AddHandler pbRewind.Click, Sub() aTapeGUI.pressRewindButton()
+        AddHandler pbFF.Click, Sub() aTapeGUI.pressFFButton()
+        AddHandler pbThumb.MouseDown, Sub() aTapeGUI.thumbMouseDown()
         AddHandler pbThumb.MouseMove, AddressOf thumbMove
-        AddHandler pbThumb.MouseUp, AddressOf thumbUp
+        AddHandler pbThumb.MouseUp, Sub() aTapeGUI.thumbMouseUp()
         AddHandler comboPatientID.Leave, AddressOf patientIDLeave
     End Sub
 
@@ -192,18 +192,18 @@ Public Class RecorderForm
 
     Private Function createMenu() As Forms.MainMenu
         Dim fileMenu As New Forms.MenuItem("File")
-        fileMenu.MenuItems.Add("New", AddressOf newClick)
+        fileMenu.MenuItems.Add("New", Sub() aTapeGUI.insertFile(""))
         fileMenu.MenuItems.Add("Open...", AddressOf openClick)
-        fileMenu.MenuItems.Add("Close", AddressOf closeClick)
-        fileMenu.MenuItems.Add("Email", AddressOf emailClick)
-        fileMenu.MenuItems.Add("Send", AddressOf sendClick)
-        fileMenu.MenuItems.Add("Exit", AddressOf exitClick)
+        fileMenu.MenuItems.Add("Close", Sub() aTapeGUI.close())
+        fileMenu.MenuItems.Add("Email", Sub() aTapeGUI.emailIt())
+        fileMenu.MenuItems.Add("Send", Sub() aTapeGUI.sendToSonnet())
+        fileMenu.MenuItems.Add("Exit", Sub() Close())
         Dim toolsMenu As New Forms.MenuItem("Tools")
-        toolsMenu.MenuItems.Add("Send queue...", AddressOf sendQueueClick)
+        toolsMenu.MenuItems.Add("Send queue...", Sub() Call New SendQueueForm(aTapeGUI).ShowDialog())
         toolsMenu.MenuItems.Add("Job status...", AddressOf jobStatusClick)
         toolsMenu.MenuItems.Add("Settings...", AddressOf settingsClick)
         toolsMenu.MenuItems.Add("Microphone volume...", AddressOf volumeClick)
-        toolsMenu.MenuItems.Add("Register...", AddressOf registerClick)
+        toolsMenu.MenuItems.Add("Register...", Sub() register())
         If aIniFile.isPortnexus() Then
             toolsMenu.MenuItems.Add("Create Portnexus user", AddressOf portnexusClick)
         End If
@@ -273,38 +273,10 @@ Public Class RecorderForm
         End If
     End Sub
 
-    Private Sub recordClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.pressRecordButton()
-    End Sub
-
-    Private Sub stopClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.pressRecordInsertButton()
-    End Sub
-
-    Private Sub playClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.pressPlayButton()
-    End Sub
-
-    Private Sub rewindClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.pressRewindButton()
-    End Sub
-
-    Private Sub ffClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.pressFFButton()
-    End Sub
-
-    Private Sub thumbDown(ByVal sender As Object, ByVal e As Forms.MouseEventArgs)
-        aTapeGUI.thumbMouseDown()
-    End Sub
-
     Private Sub thumbMove(ByVal sender As Object, ByVal e As Forms.MouseEventArgs)
         If aTapeGUI.isThumbMouseDown() Then
             aTapeGUI.thumbMouseMove(pbThumb.Left + e.X)
         End If
-    End Sub
-
-    Private Sub thumbUp(ByVal sender As Object, ByVal e As Forms.MouseEventArgs)
-        aTapeGUI.thumbMouseUp()
     End Sub
 
     ''' <summary>
@@ -333,10 +305,6 @@ Public Class RecorderForm
         End If
     End Sub
 
-    Private Sub newClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.insertFile("")
-    End Sub
-
     Private Sub openClick(ByVal sender As Object, ByVal e As EventArgs)
         Dim dialog As New Forms.OpenFileDialog
         dialog.InitialDirectory = aIniFile.audioPath
@@ -344,22 +312,6 @@ Public Class RecorderForm
         If dialog.ShowDialog() = Forms.DialogResult.OK Then
             aTapeGUI.insertFile(dialog.FileName)
         End If
-    End Sub
-
-    Private Sub closeClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.close()
-    End Sub
-
-    Private Sub emailClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.emailIt()
-    End Sub
-
-    Private Sub sendClick(ByVal sender As Object, ByVal e As EventArgs)
-        aTapeGUI.sendToSonnet()
-    End Sub
-
-    Private Sub exitClick(ByVal sender As Object, ByVal e As EventArgs)
-        Close()
     End Sub
 
     Protected Overrides Sub OnFormClosed(ByVal e As Forms.FormClosedEventArgs)
@@ -395,10 +347,6 @@ Public Class RecorderForm
         End If
     End Sub
 
-    Private Sub registerClick(ByVal sender As Object, ByVal e As EventArgs)
-        register()
-    End Sub
-
     Private Sub register()
         Dim values As String() = askFields("Register", "Send", New String() {"Serial number", "Email", "First name", "Last name", "City", "Country", "Street", "Postal code"}, _
             New String() {"", "", "", "", "", "", "", ""})
@@ -430,11 +378,6 @@ Public Class RecorderForm
         dialog.ClientSize = ClientSize
         aTapeGUI.DisplayJobStatusHTML(viewer)
         dialog.ShowDialog()
-    End Sub
-
-    Private Sub sendQueueClick(ByVal sender As Object, ByVal e As EventArgs)
-        Dim aSendQueueForm As New SendQueueForm(aTapeGUI)
-        aSendQueueForm.ShowDialog()
     End Sub
 
 #End Region
