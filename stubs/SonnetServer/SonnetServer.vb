@@ -17,26 +17,27 @@ Public Class SonnetServer
 
     Public Sub Start()
         listener.Start()
-        Dim aThread As New Thread(AddressOf listen)
-        aThread.IsBackground = True
-        aThread.Start()
+        listener.BeginGetContext(AddressOf accept, Nothing)
     End Sub
 
     Public Sub [Stop]()
         listener.Close()
     End Sub
 
-    Private Sub listen()
-        While listener.IsListening
-            Try
-                ThreadPool.QueueUserWorkItem(AddressOf serve, listener.GetContext())
-            Catch ex As Exception
-            End Try
-        End While
+    ' Each request is served on the thread that accepts it, after the next accept is queued. No
+    ' thread waits on the listener, so none is left behind when it is closed.
+    Private Sub accept(ByVal result As IAsyncResult)
+        Dim context As HttpListenerContext
+        Try
+            context = listener.EndGetContext(result)
+            listener.BeginGetContext(AddressOf accept, Nothing)
+        Catch ex As Exception
+            Return
+        End Try
+        serve(context)
     End Sub
 
-    Private Sub serve(ByVal state As Object)
-        Dim context As HttpListenerContext = state
+    Private Sub serve(ByVal context As HttpListenerContext)
         Dim status As Integer = 200
         Dim body As String
         Try
