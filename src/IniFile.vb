@@ -409,8 +409,8 @@ Public Class IniFile
         dmsValidated = getIniFileValue(DEFAULTSECTION, DMS_VALIDATED, "0")
 
         audioPath = getAudioDir()
-        ' If the registry key is missing, setAudioDir writes nothing. audioPath still gets this
-        ' fallback, and the next load repeats it.
+        ' On a first start the registry has no audio folder: setAudioDir creates its key and
+        ' stores this fallback there.
         If audioPath = "" Then
             audioPath = appPath + "\audio"
             setAudioDir(audioPath)
@@ -483,15 +483,16 @@ Public Class IniFile
     End Function
 
     ''' <summary>
-    ''' Opens the key writable. Any failure is swallowed and leaves audioPath unchanged.
+    ''' Opens the key writable, creating it when it is missing. Any failure is swallowed and
+    ''' leaves audioPath unchanged.
     ''' </summary>
     Public Sub setAudioDir(ByVal anAudioDir As String)
         Dim regKey As OpenNETCF.Win32.RegistryKey
         Try
             If isSPSVersion() Then
-                regKey = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey("Software\Apps\Dorvenex DMS Freedom", True)
+                regKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey("Software\Apps\Dorvenex DMS Freedom")
             Else
-                regKey = OpenNETCF.Win32.Registry.LocalMachine.OpenSubKey("Software\Apps\JallaVia Corp. OPUS", True)
+                regKey = OpenNETCF.Win32.Registry.LocalMachine.CreateSubKey("Software\Apps\JallaVia Corp. OPUS")
             End If
 
             If regKey Is Nothing Then
@@ -510,8 +511,7 @@ Public Class IniFile
     End Sub
 
     ''' <summary>
-    ''' Reads the registry again rather than using audioPath. With no registry value the result is
-    ''' "\backup".
+    ''' Reads the registry again rather than using audioPath.
     ''' </summary>
     Public Function getBackupDir() As String
         Return getAudioDir() & "\backup"

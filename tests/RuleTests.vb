@@ -208,7 +208,7 @@ Public Class IniFileTests
     End Sub
 
     ''' <summary>
-    ''' Removes the whole key: while it exists, every load writes its own audio folder into it.
+    ''' Removes the whole key, so that the next load writes its own audio folder into it.
     ''' </summary>
     Public Shared Sub unregisterAudioDir()
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(AUDIO_KEY, False)
@@ -249,17 +249,10 @@ Public Class IniFileTests
     <Fact>
     Public Sub getBackupDirFollowsTheRegisteredAudioFolder()
         Dim appPath As String = newAppFolder()
-        Try
-            unregisterAudioDir()
-            Dim ini As IniFile = loadIni(appPath)
-            Assert.Equal("\backup", ini.getBackupDir())
-            registerAudioDir(appPath & "\dictations")
-            Assert.Equal(appPath & "\dictations\backup", ini.getBackupDir())
-            registerAudioDir("\Storage Card\audio")
-            Assert.Equal("\Storage Card\audio\backup", ini.getBackupDir())
-        Finally
-            unregisterAudioDir()
-        End Try
+        Dim ini As IniFile = loadIni(appPath)
+        Assert.Equal(appPath & "\audio\backup", ini.getBackupDir())
+        registerAudioDir("\Storage Card\audio")
+        Assert.Equal("\Storage Card\audio\backup", ini.getBackupDir())
     End Sub
 
 End Class
@@ -277,32 +270,25 @@ Public Class TapeGUITests
     End Sub
 
     <Fact>
-    Public Sub backupTapeCopiesTheDictationAndDeletesBackupsOlderThanBackupDays()
+    Public Sub closingOnAFirstStartBacksUpIntoAudioBackupAndDeletesBackupsOlderThanBackupDays()
         Dim appPath As String = newAppFolder()
         Dim audio As String = Path.Combine(appPath, "audio")
         Dim backup As String = Path.Combine(audio, "backup")
-        File.WriteAllText(Path.Combine(appPath, "VoiceWave.ini"), "[VoiceWave]" & vbCrLf & "backupDays=5" & vbCrLf)
-        IniFileTests.registerAudioDir(audio)
-        Dim aForm As RecorderForm = Nothing
-        Try
-            aForm = openRecorder(appPath)
-            Assert.Equal(audio & "\backup", aForm.getIniFile.getBackupDir())
-            Directory.CreateDirectory(backup)
-            makeFile(Path.Combine(backup, "old.wav"), TimeSpan.FromDays(6))
-            makeFile(Path.Combine(backup, "recent.wav"), TimeSpan.FromDays(4))
-            Dim dictation As String = Path.Combine(audio, "knee.wav")
-            File.WriteAllBytes(dictation, New Byte() {82, 73, 70, 70, 9})
-            Using closer As New DialogCloser
-                tapeGUIOf(aForm).backupTape(New Tape(dictation, "Memo", "", "3", 1, 5, ""))
-                Assert.Equal(0, closer.closed)
-            End Using
-            Assert.Equal(File.ReadAllBytes(dictation), File.ReadAllBytes(Path.Combine(backup, "knee.wav")))
-            Assert.False(File.Exists(Path.Combine(backup, "old.wav")))
-            Assert.True(File.Exists(Path.Combine(backup, "recent.wav")))
-        Finally
-            If aForm IsNot Nothing Then aForm.Close()
-            IniFileTests.unregisterAudioDir()
-        End Try
+        File.WriteAllText(Path.Combine(appPath, "VoiceWave.ini"), "[VoiceWave]" & vbCrLf & "backup=Y" & vbCrLf & "backupDays=5" & vbCrLf)
+        Directory.CreateDirectory(backup)
+        makeFile(Path.Combine(backup, "old.wav"), TimeSpan.FromDays(6))
+        makeFile(Path.Combine(backup, "recent.wav"), TimeSpan.FromDays(4))
+        Dim aForm As RecorderForm = openRecorder(appPath)
+        recordNew(aForm, 2500)
+        aForm.getTextFilename.Text = "knee"
+        Using closer As New DialogCloser
+            commandButton(aForm, "Close").PerformClick()
+            Assert.Equal(0, closer.closed)
+        End Using
+        aForm.Close()
+        Assert.Equal(File.ReadAllBytes(Path.Combine(audio, "knee.wav")), File.ReadAllBytes(Path.Combine(backup, "knee.wav")))
+        Assert.False(File.Exists(Path.Combine(backup, "old.wav")))
+        Assert.True(File.Exists(Path.Combine(backup, "recent.wav")))
     End Sub
 
 End Class

@@ -8,7 +8,11 @@ Public Module TestSupport
 
     Public ReadOnly buildPath As String = Path.GetDirectoryName(GetType(TestSupport).Assembly.Location)
 
+    ''' <summary>
+    ''' A program folder as on a first start: the registry names no audio folder yet.
+    ''' </summary>
     Public Function newAppFolder() As String
+        IniFileTests.unregisterAudioDir()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "recorder" & Guid.NewGuid().ToString("N"))
         For Each aFile As String In Directory.GetFiles(Path.Combine(buildPath, "Skins"), "*", SearchOption.AllDirectories)
             Dim target As String = folder & aFile.Substring(buildPath.Length)
