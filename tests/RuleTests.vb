@@ -351,15 +351,42 @@ End Class
 
 Public Class VolumeAdjusterTests
 
+    ''' <summary>
+    ''' The largest sample of a dictation, whose data chunk follows the 44-byte header.
+    ''' </summary>
+    Private Shared Function recordedPeak(ByVal aFile As String) As Integer
+        Dim bytes As Byte() = File.ReadAllBytes(aFile)
+        For i As Integer = 44 To 43 + BitConverter.ToInt32(bytes, 40) Step 2
+            recordedPeak = Math.Max(recordedPeak, Math.Abs(CInt(BitConverter.ToInt16(bytes, i))))
+        Next
+    End Function
+
     <Fact>
-    Public Sub thePercentIsClampedTo0Through100BeforeItReachesTheMixer()
-        Using closer As New DialogCloser
-            Dim adjuster As New VolumeAdjuster
-            adjuster.setMicrophoneVolume(150, False)
-            adjuster.setMicrophoneVolume(-5, False)
-            pump(300)
-            Assert.Equal(0, closer.closed)
-        End Using
+    Public Sub theRecordingFollowsTheVolumeClampedTo0Through100()
+        Dim appPath As String = newAppFolder()
+        Dim previousMic As String = Environment.GetEnvironmentVariable(TapeTests.MIC)
+        Environment.SetEnvironmentVariable(TapeTests.MIC, TapeTests.sineWav(Path.Combine(appPath, "mic.wav")))
+        Dim adjuster As New VolumeAdjuster
+        Dim aForm As RecorderForm = openRecorder(appPath)
+        Try
+            Using closer As New DialogCloser
+                For Each percent As Integer In New Integer() {25, 150}
+                    adjuster.setMicrophoneVolume(percent, False)
+                    recordNew(aForm, 2500)
+                    aForm.getTextFilename.Text = "at" & percent
+                    commandButton(aForm, "Close").PerformClick()
+                Next
+                adjuster.setMicrophoneVolume(-5, False)
+                pump(300)
+                Assert.Equal(0, closer.closed)
+            End Using
+        Finally
+            adjuster.setMicrophoneVolume(100, True)
+            Environment.SetEnvironmentVariable(TapeTests.MIC, previousMic)
+            aForm.Close()
+        End Try
+        Assert.Equal(3000, recordedPeak(Path.Combine(appPath, "audio", "at25.wav")))
+        Assert.Equal(12000, recordedPeak(Path.Combine(appPath, "audio", "at150.wav")))
     End Sub
 
 End Class

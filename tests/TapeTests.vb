@@ -5,12 +5,12 @@
 ''' </summary>
 Public Class TapeTests
 
-    Private Const MIC As String = "RCDRCE_MIC_WAV"
+    Public Const MIC As String = "RCDRCE_MIC_WAV"
 
     ''' <summary>
     ''' One second of 16-bit mono PCM at 8000 Hz: a 440 Hz tone at about a third of full scale.
     ''' </summary>
-    Private Shared Function sineWav(ByVal aFile As String) As String
+    Public Shared Function sineWav(ByVal aFile As String) As String
         Const rate As Integer = 8000
         Using w As New BinaryWriter(File.Create(aFile))
             w.Write(System.Text.Encoding.ASCII.GetBytes("RIFF"))

@@ -5,7 +5,8 @@
  * with one extra chunk "rcdx" = int32 priority, uint32 text length in bytes
  * (0xFFFFFFFF: no text), UTF-8 text.  The whole tape is held in memory while
  * the handle is open.  Time runs on CLOCK_MONOTONIC; the microphone reads the
- * WAV file named by $RCDRCE_MIC_WAV in a loop (silence without it).
+ * WAV file named by $RCDRCE_MIC_WAV in a loop (silence without it), each
+ * sample scaled by the SetMicVolume level.
  * The Sonnet HTTP client is in sonnet.c.  Little-endian hosts only. */
 
 #define _GNU_SOURCE
@@ -179,6 +180,7 @@ static int tape_write(tape *t)
 static int16_t *mic;
 static size_t mic_n, mic_i;
 static char *mic_file;      /* the $RCDRCE_MIC_WAV that mic holds */
+static int mic_volume = 100;    /* percent, from SetMicVolume */
 
 /* At the start of each recording: (re)load the microphone when $RCDRCE_MIC_WAV has changed. */
 static void mic_open(void)
@@ -196,7 +198,7 @@ static int16_t mic_next(void)
 {
     if (!mic_n) return 0;
     if (mic_i >= mic_n) mic_i = 0;
-    return mic[mic_i++];
+    return mic[mic_i++] * mic_volume / 100;
 }
 
 /* ---- handles ---- */
@@ -490,7 +492,7 @@ intptr_t GETPRIORITY(intptr_t h)
 
 /* ---- the rest of the device ---- */
 
-static int encryption_on, mic_volume = 100;
+static int encryption_on;
 
 intptr_t setEncryptionOff(void) { encryption_on = 0; return 0; }
 intptr_t setEncryptionOn(const char *keyFile) { (void)keyFile; encryption_on = 1; return 0; }
