@@ -1043,8 +1043,6 @@ Public Class TapeGUI
             Return False
         End If
 
-        Me.sendFilename = Me.currentTape.filename
-
         Dim newTape As Tape
         Dim tapeLengthInSeconds As Int32 = aSlider.max
         Dim xfrLengthInBytes As Int32
@@ -1076,6 +1074,7 @@ Public Class TapeGUI
         End If
 
         Me.emptyRecorder()
+        Me.sendFilename = audioFileAttachment
         'Verify that file exists
         If (Not File.Exists(Me.sendFilename)) Then
             Return False
@@ -1345,6 +1344,7 @@ Public Class TapeGUI
 
         If (aIniFile.sonnetServer = "") Then
             Me.displayMessage("A server is required to display job status." + vbCrLf + "See the settings screen.")
+            Return
         End If
 
         Dim aURL As String = Me.createURL()

@@ -173,6 +173,18 @@ Public Class RecorderTests
     End Sub
 
     <Fact>
+    Public Sub jobStatusWithoutAServerShowsItsMessageAndTheWindowStaysOpen()
+        Dim aForm As RecorderForm = openRecorder(newAppFolder())
+        Using closer As New DialogCloser
+            aForm.Menu.MenuItems(1).MenuItems(1).PerformClick()
+            ' The message, then the empty job status page.
+            Assert.Equal(2, closer.closed)
+        End Using
+        Assert.True(aForm.Visible)
+        aForm.Close()
+    End Sub
+
+    <Fact>
     Public Sub aSkinWithoutItsCfgIsRejectedWithThePath()
         Dim appPath As String = newAppFolder()
         Dim e As Exception = Assert.Throws(Of Exception)(Sub() Call New Skin().loadSkinConfiguration(appPath, "Missing"))

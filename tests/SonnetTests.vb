@@ -96,6 +96,16 @@ Public Class SonnetTests
     End Sub
 
     <Fact>
+    Public Sub aDictationRenamedByItsPatientIDIsSentUnderItsFinalName()
+        aForm.getIniFile.appendPatientID = "Y"
+        Dim dictation As String = sendNewDictation(port)
+        Dim received As String = Path.Combine(dataFolder, "dictations", "doctor", Path.GetFileNameWithoutExtension(dictation) & "_P9.wav")
+        waitFor(Function() File.Exists(received) And Directory.GetFiles(Path.Combine(appPath, "audio")).Length = 0)
+        Assert.True(File.Exists(received))
+        Assert.Empty(Directory.GetFiles(Path.Combine(appPath, "audio")))
+    End Sub
+
+    <Fact>
     Public Sub aSendToAServerThatIsDownStaysQueuedWithItsError()
         Dim dictation As String = sendNewDictation(freePort())
         waitFor(Function() File.Exists(Path.Combine(appPath, "messages.txt")))
