@@ -44,7 +44,8 @@ Public Class RecorderForm
 
     ''' <summary>
     ''' Creates the recorder and checks the licence before it can record. An unlicensed device sees
-    ''' the registration dialog, and Nothing is returned unless it is registered then.
+    ''' the registration dialog, and Nothing is returned unless it is registered then. A licensed
+    ''' recorder starts recording at once when recordOnStartup is Y.
     ''' </summary>
     Public Shared Function openRecorder(ByVal anAppPath As String, ByVal isSmartphone As Boolean) As RecorderForm
         Dim aForm As New RecorderForm(anAppPath, isSmartphone)
@@ -57,6 +58,9 @@ Public Class RecorderForm
         End If
         If aForm.inDemo Then
             aForm.Text = aForm.Text + " (demo)"
+        End If
+        If aForm.aIniFile.recordOnStartup = "Y" Then
+            aForm.aTapeGUI.pressRecordButton()
         End If
         Return aForm
     End Function

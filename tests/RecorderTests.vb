@@ -173,6 +173,15 @@ Public Class RecorderTests
     End Sub
 
     <Fact>
+    Public Sub theWindowStartsRecordingWhenRecordOnStartupIsY()
+        Dim appPath As String = newAppFolder()
+        File.WriteAllText(Path.Combine(appPath, "VoiceWave.ini"), "[VoiceWave]" & vbLf & "recordOnStartup=Y" & vbLf)
+        Dim aForm As RecorderForm = openRecorder(appPath)
+        Assert.StartsWith("Recording", aForm.getStatusLabel.Text)
+        aForm.Close()
+    End Sub
+
+    <Fact>
     Public Sub jobStatusWithoutAServerShowsItsMessageAndTheWindowStaysOpen()
         Dim aForm As RecorderForm = openRecorder(newAppFolder())
         Using closer As New DialogCloser
