@@ -9,19 +9,13 @@ Public Class SettingsTests
         File.WriteAllLines(Path.Combine(appPath, name), lines)
     End Sub
 
-    Private Shared Function load(ByVal appPath As String) As IniFile
-        Dim settings As New IniFile(appPath & "\VoiceWave.ini", appPath)
-        settings.setAllIniValues()
-        Return settings
-    End Function
-
     <Fact>
     Public Sub aValueIsReadOnlyFromItsOwnSectionOnAnExactKeyMatch()
         Dim appPath As String = newAppFolder()
         writeFile(appPath, "VoiceWave.ini", "[Other]", "emailTo=other@example.com", "userid=intruder",
                   "[VoiceWave]", "Name = spaced", "Names=plural", "Name=Dr Who",
                   "WorkType10=Ten", "WorkType1=One")
-        Dim settings As IniFile = load(appPath)
+        Dim settings As IniFile = IniFileTests.loadIni(appPath)
         Assert.Equal("Dr Who", settings.defaultAuthor)
         Assert.Equal("One", settings.workType(0))
         Assert.Equal("Ten", settings.workType(9))
@@ -35,14 +29,14 @@ Public Class SettingsTests
         writeFile(appPath, "worktype.ini", "WorkType0=Consult", "WorkType1=Referral")
         writeFile(appPath, "priority.ini", "priority0=Stat", "priority1=Routine", "priority2=Later")
         writeFile(appPath, "patient.ini", "PatientID0=P0")
-        Dim settings As IniFile = load(appPath)
+        Dim settings As IniFile = IniFileTests.loadIni(appPath)
         Assert.Equal("Consult", settings.workType(0))
         Assert.Equal("Stat", settings.priorities(0))
         Assert.Equal("P0", settings.patientIDS(0))
 
         writeFile(appPath, "VoiceWave.ini", "[VoiceWave]", "WorkType0=MainZero", "WorkType1=MainOne", "WorkType2=MainTwo",
                   "priority0=MainZero", "priority1=Urgent", "PatientID0=M0", "PatientID1=M1")
-        settings = load(appPath)
+        settings = IniFileTests.loadIni(appPath)
         Assert.Equal(New String() {"Consult", "Referral", ""}, New String() {settings.workType(0), settings.workType(1), settings.workType(2)})
         Assert.Equal(2, settings.numberOfWorkTypes)
         Assert.Equal(New String() {"Stat", "Routine", "Later"}, New String() {settings.priorities(0), settings.priorities(1), settings.priorities(2)})
@@ -53,7 +47,7 @@ Public Class SettingsTests
         For Each sideFile As String In New String() {"worktype.ini", "priority.ini", "patient.ini"}
             File.Delete(Path.Combine(appPath, sideFile))
         Next
-        settings = load(appPath)
+        settings = IniFileTests.loadIni(appPath)
         Assert.Equal(New String() {"MainOne", "MainTwo", ""}, New String() {settings.workType(0), settings.workType(1), settings.workType(2)})
         Assert.Equal(2, settings.numberOfWorkTypes)
         Assert.Equal("Urgent", settings.priorities(0))
@@ -64,7 +58,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub withoutASettingsFileTheDefaultsHold()
         Dim appPath As String = newAppFolder()
-        Dim settings As IniFile = load(appPath)
+        Dim settings As IniFile = IniFileTests.loadIni(appPath)
         Assert.Equal("Y", settings.useGSM)
         Assert.Equal(8080, settings.sonnetPort)
         Assert.Equal("1", settings.language)
@@ -82,7 +76,7 @@ Public Class SettingsTests
         Dim appPath As String = newAppFolder()
         writeFile(appPath, "VoiceWave.ini", "[VoiceWave]", "Name=Dr Who", "WorkType1=Memo", "WorkType2=Letter",
                   "priority1=High", "priority2=Low")
-        Dim settings As IniFile = load(appPath)
+        Dim settings As IniFile = IniFileTests.loadIni(appPath)
         settings.sonnetServer = "127.0.0.1"
         settings.sonnetPort = 9090
         settings.sonnetUserid = "doctor"
@@ -91,7 +85,7 @@ Public Class SettingsTests
         settings.language = "2"
         settings.writeIniFile()
 
-        Dim reread As IniFile = load(appPath)
+        Dim reread As IniFile = IniFileTests.loadIni(appPath)
         Assert.Equal("127.0.0.1", reread.sonnetServer)
         Assert.Equal(9090, reread.sonnetPort)
         Assert.Equal("doctor", reread.sonnetUserid)
