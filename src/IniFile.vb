@@ -574,7 +574,7 @@ Public Class IniFile
     ''' turns encryption off, and an exception from that native call is ignored.
     ''' </summary>
     Private Sub setEncryptionSettings()
-        Dim keyFileExists As String
+        Dim keyFileExists As Boolean
         Dim pvkArr As String()
         If encryptKeyOn = "0" Then
             Try
@@ -587,14 +587,18 @@ Public Class IniFile
         If encryptKeyFile <> "" Then
             keyFileExists = (New FileInfo(encryptKeyFile)).Exists
         End If
-        encryptKeyFile = keyFileExists
+        If Not keyFileExists Then
+            encryptKeyFile = ""
+        End If
         If encryptKeyFile = "" Then
             pvkArr = Directory.GetFiles(appPath, "*.pvk")
+            If pvkArr.Length > 0 Then
+                encryptKeyFile = pvkArr(0)
+            End If
         End If
-        If pvkArr.Length = 0 Then
+        If encryptKeyFile = "" Then
             setEncryptionOff()
         Else
-            encryptKeyFile = appPath & "\" & encryptKeyFile
             setEncryptionOn(encryptKeyFile)
         End If
 
@@ -794,8 +798,8 @@ Public Class IniFile
 
         ' Lists are saved 1-based into the main INI even when they were loaded from a side file.
         ' The side file itself is not updated and still takes precedence on the next load.
-        For i = 0 To numberOfWorkTypes - 1
-            If workType(i) <> "" Then
+        For i = 0 To MAX_WORK_TYPES - 1
+            If workType(i) <> "" And numberOfWorkTypes > 0 Then
                 Dim thisWorkType As String = workType(i)
                 str = WORK_TYPE & CStr(i + 1) & "=" & thisWorkType
                 sw.WriteLine(str)

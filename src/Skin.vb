@@ -167,13 +167,14 @@ Public Class Skin
       path = currentSkinPath & file.ReadLine
       playButtonDownImage = New Bitmap(path)
 
-      ' A failed insert image is swallowed, but its line is still consumed and reading carries on
-      ' with the next line. The insert images may stay Nothing.
+      ' Both insert image lines are read before either image loads, so a failed insert image is
+      ' swallowed and reading carries on with the record image lines. The insert images may stay
+      ' Nothing.
       Try
         path = currentSkinPath & file.ReadLine
+        Dim insertDownPath As String = currentSkinPath & file.ReadLine
         recordInsertButtonUpImage = New Bitmap(path)
-        path = currentSkinPath & file.ReadLine
-        recordInsertButtonDownImage = New Bitmap(path)
+        recordInsertButtonDownImage = New Bitmap(insertDownPath)
       Catch e As Exception
         'this file format has no insert button images
       End Try
@@ -246,13 +247,13 @@ Public Class Skin
       labelStatusX = file.ReadLine
       labelStatusY = file.ReadLine
 
-      ' These defaults are kept only when reading throws an IOException. A non-numeric line still
-      ' goes to the outer handler.
+      ' These defaults are kept when the file ends before these lines or reading throws an
+      ' IOException. A non-numeric line still goes to the outer handler.
       FrameFileInfoTop = 179
       FrameFileInfoLeft = 7
       Try
-        FrameFileInfoTop = file.ReadLine
-        FrameFileInfoLeft = file.ReadLine
+        If file.Peek() >= 0 Then FrameFileInfoTop = file.ReadLine
+        If file.Peek() >= 0 Then FrameFileInfoLeft = file.ReadLine
       Catch e As System.IO.IOException
       End Try
 
@@ -262,6 +263,7 @@ Public Class Skin
       ' Subclasses read their extra lines from this same reader before it is closed here.
       file.Close()
     Catch ex As Exception
+      If Not file Is Nothing Then file.Close()
       ' Every failure, a missing .cfg included, surfaces as a plain Exception whose message ends
       ' with the last image path built. The original exception type is not kept.
       Throw New Exception(ex.Message & " file " & path)

@@ -17,7 +17,7 @@ Public Class Slider
   Public Sub New(ByVal aSliderWidth As Integer, ByVal aSliderLeft As Integer, ByVal anImgThumb As System.Windows.Forms.PictureBox, ByVal aLabel As System.Windows.Forms.Control)
 
     'default min value.  this value must be set after max value is set
-    min = CLng(max = 0)
+    min = 0
     sliderWidth = aSliderWidth
     sliderLeft = aSliderLeft
 

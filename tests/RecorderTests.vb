@@ -201,6 +201,17 @@ Public Class RecorderTests
     End Sub
 
     <Fact>
+    Public Sub aSkinWhoseInsertImageIsMissingOpensWithItsRecordButton()
+        Dim appPath As String = newAppFolder()
+        File.Delete(Path.Combine(appPath, "Skins", "PocketPC", "insert_up.bmp"))
+        Dim aForm As RecorderForm = openRecorder(appPath)
+        Assert.Null(aForm.getSkin.recordInsertButtonUpImage)
+        Assert.Equal(188, aForm.getRecordPictureBox.Left)
+        Assert.Same(aForm.getSkin.recordButtonUpImage, aForm.getRecordPictureBox.Image)
+        aForm.Close()
+    End Sub
+
+    <Fact>
     Public Sub anEmailedDictationLandsInTheOutbox()
         Dim outbox As String = Path.Combine(newAppFolder(), "outbox")
         Environment.SetEnvironmentVariable("TMAIL_OUTBOX", outbox)

@@ -74,7 +74,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub savedSettingsReadBackTheSame()
         Dim appPath As String = newAppFolder()
-        writeFile(appPath, "VoiceWave.ini", "[VoiceWave]", "Name=Dr Who", "WorkType1=Memo", "WorkType2=Letter",
+        writeFile(appPath, "VoiceWave.ini", "[VoiceWave]", "Name=Dr Who", "WorkType1=Memo", "WorkType2=Letter", "WorkType5=Fax",
                   "priority1=High", "priority2=Low")
         Dim settings As IniFile = IniFileTests.loadIni(appPath)
         settings.sonnetServer = "127.0.0.1"
@@ -93,10 +93,22 @@ Public Class SettingsTests
         Assert.Equal("office@example.com", reread.emailTo)
         Assert.Equal("1", reread.backupFiles)
         Assert.Equal("2", reread.language)
-        Assert.Equal(2, reread.numberOfWorkTypes)
-        Assert.Equal(New String() {"Memo", "Letter"}, New String() {reread.workType(0), reread.workType(1)})
+        Assert.Equal(3, reread.numberOfWorkTypes)
+        Assert.Equal(New String() {"Memo", "Letter", "Fax"}, New String() {reread.workType(0), reread.workType(1), reread.workType(4)})
         Assert.Equal(2, reread.numberOfPriorities)
         Assert.Equal(New String() {"High", "Low"}, New String() {reread.priorities(0), reread.priorities(1)})
+    End Sub
+
+    <Fact>
+    Public Sub encryptionTakesTheNamedKeyFileOrElseOneInTheProgramFolder()
+        Dim appPath As String = newAppFolder()
+        Dim namedKey As String = Path.Combine(appPath, "named.pvk")
+        writeFile(appPath, "VoiceWave.ini", "[VoiceWave]", "encryptKeyOn=1", "encryptKeyFile=" & namedKey)
+        Assert.Equal("", IniFileTests.loadIni(appPath).encryptKeyFile)
+        writeFile(appPath, "found.pvk", "key")
+        Assert.Equal(Path.Combine(appPath, "found.pvk"), IniFileTests.loadIni(appPath).encryptKeyFile)
+        writeFile(appPath, "named.pvk", "key")
+        Assert.Equal(namedKey, IniFileTests.loadIni(appPath).encryptKeyFile)
     End Sub
 
     <Fact>
