@@ -129,13 +129,29 @@ Public Class SendQueue
                             End If
                         End If
                     End If
-                    queueEntryInProgress = Nothing
+                    SyncLock entryQueue.SyncRoot
+                        queueEntryInProgress = Nothing
+                    End SyncLock
                 Else
-                    queueEntryInProgress = Nothing
+                    SyncLock entryQueue.SyncRoot
+                        queueEntryInProgress = Nothing
+                    End SyncLock
                 End If
-                numItemsInQueue = numItemsInQueue - 1
+                SyncLock entryQueue.SyncRoot
+                    numItemsInQueue = numItemsInQueue - 1
+                End SyncLock
             End While
         Catch ex As Exception
+            SyncLock entryQueue.SyncRoot
+                If queueEntryInProgress IsNot Nothing Then
+                    If Not errArray.Contains(queueEntryInProgress) Then
+                        queueEntryInProgress.errorMessage = ex.Message
+                        errArray.Add(queueEntryInProgress)
+                    End If
+                    queueEntryInProgress = Nothing
+                    numItemsInQueue = numItemsInQueue - 1
+                End If
+            End SyncLock
         End Try
         If (aTapeGUI.useConnectionManager) Then
             TapeGUI.ConnectionMgrDisconnect()
@@ -146,6 +162,7 @@ Public Class SendQueue
             For Each aQueueEntry In errArray
                 SyncLock entryQueue.SyncRoot
                     entryQueue.Enqueue(aQueueEntry)
+                    numItemsInQueue = numItemsInQueue + 1
                 End SyncLock
             Next
         End If

@@ -130,8 +130,9 @@ Public Class Tape
         setCompressionLevel(userStf, sampleRate, sampleSize, bitRate)
         ' Builds the date as "yy/MM/dd" and the time as "HH:mm" so they fill dateLength and
         ' timeLength exactly.
-        createDate = TwoDigitYear(Year(Now)) & "/" & TwoDigits(Month(Now)) & "/" & TwoDigits(Day(Now))
-        createTime = TwoDigits(Hour(Now)) & ":" & TwoDigits(Minute(Now))
+        Dim rightNow As Date = Now
+        createDate = TwoDigitYear(Year(rightNow)) & "/" & TwoDigits(Month(rightNow)) & "/" & TwoDigits(Day(rightNow))
+        createTime = TwoDigits(Hour(rightNow)) & ":" & TwoDigits(Minute(rightNow))
         defaultAuthor = authorName
     End Sub
 
@@ -155,7 +156,7 @@ Public Class Tape
         workType = ""
         patientID = ""
         descr = ""
-        backFile = Path.GetDirectoryName(filename) & "\backup_" & Path.GetFileName(filename)
+        backFile = Path.Combine(Path.GetDirectoryName(filename), "backup_" & Path.GetFileName(filename))
         userStf = initSound(filename, backFile, 1)
         Dim htmp As IntPtr
         Dim hPatientID As IntPtr
@@ -212,13 +213,14 @@ Public Class Tape
     ''' </summary>
     Private Function CreateFilename(ByVal aUserName) As String
         Dim sb As StringBuilder = New StringBuilder
+        Dim rightNow As Date = Now
         sb.Append(aUserName)
-        sb.Append(Year(Now))
-        sb.Append(TwoDigits(Month(Now)))
-        sb.Append(TwoDigits(Day(Now)))
-        sb.Append(TwoDigits(Hour(Now)))
-        sb.Append(TwoDigits(Minute(Now)))
-        sb.Append(TwoDigits(Second(Now)))
+        sb.Append(Year(rightNow))
+        sb.Append(TwoDigits(Month(rightNow)))
+        sb.Append(TwoDigits(Day(rightNow)))
+        sb.Append(TwoDigits(Hour(rightNow)))
+        sb.Append(TwoDigits(Minute(rightNow)))
+        sb.Append(TwoDigits(Second(rightNow)))
         sb.Append(".wav")
         Return sb.ToString
     End Function
@@ -452,7 +454,7 @@ Public Class Tape
     Public Sub SetTapeText(ByVal text As String)
         Dim spaces As Integer = authorLength - Len(defaultAuthor) + 2
         Dim fullText As String
-        Dim textLen As Long = ((authorLength + dateLength + timeLength) + (Len(text))) + 1
+        Dim textLen As Long = ((authorLength + 2 + dateLength + timeLength) + (Len(text))) + 1
         If spaces > 0 Then
             fullText = defaultAuthor & Space((authorLength - Len(defaultAuthor) + 2)) & createDate & createTime & text
         Else

@@ -295,8 +295,11 @@ Public Class TapeGUI
         End If
 
         'Protect against loss of audio during recording when the storage card is full.
+        If (tapeImageIndex <= 1 And diskFreeSpace > minimumFreeDiskSpace) Then
+            diskFreeSpace = getFreeAudioDiskSpace()
+        End If
         If (diskFreeSpace >= 0 And diskFreeSpace <= minimumFreeDiskSpace) Then
-            If (tapeImageIndex = 1) Then
+            If (tapeImageIndex <= 1) Then
                 diskFreeSpace = getFreeAudioDiskSpace()
                 If (diskFreeSpace >= 0 And diskFreeSpace <= 1) Then
                     pressStop()
@@ -456,7 +459,7 @@ Public Class TapeGUI
             Me.pressStop()
         Else
             diskFreeSpace = getFreeAudioDiskSpace()
-            If (Me.aTapeFormInterface.getIniFile.useGSM = "1") Then
+            If (Me.aTapeFormInterface.getIniFile.useGSM = "Y") Then
                 minimumFreeDiskSpace = 3
             Else
                 minimumFreeDiskSpace = 30
@@ -738,7 +741,7 @@ Public Class TapeGUI
             End If
             If (getComboPatientName() IsNot Nothing) Then
                 If (getComboPatientName().Visible) Then
-                    getComboPatientName().Text = author
+                    getComboPatientName().Text = currentTape.getDescription()
                 End If
             End If
             displayFilename = currentTape.filenameOnly
@@ -843,7 +846,7 @@ Public Class TapeGUI
             audioFileAttachment = currentTape.filename
 
             'Back up the .WAV file if required.
-            If aTapeFormInterface.getIniFile.backupFiles = "Y" Then
+            If aTapeFormInterface.getIniFile.backupFiles = "Y" And aFileLength > 1 Then
                 backupTape(currentTape)
             End If
 
@@ -913,17 +916,17 @@ Public Class TapeGUI
         Dim aFileInfo As FileInfo
         Dim difference As System.TimeSpan
         Dim nowDateTime As DateTime
-        Try
-            For Each aFilename In fileNames
+        For Each aFilename In fileNames
+            Try
                 aFileInfo = New FileInfo(aFilename)
                 nowDateTime = DateTime.Now
                 difference = nowDateTime.Subtract(aFileInfo.CreationTime)
                 If difference.Days >= backupLimitInDays Then
                     File.Delete(aFilename)
                 End If
-            Next
-        Catch e As Exception
-        End Try
+            Catch e As Exception
+            End Try
+        Next
     End Sub
 
     Public Sub RecordIt()
@@ -1197,7 +1200,7 @@ Public Class TapeGUI
         emailSubject = "-SUBJECT " + q + aTapeFormInterface.getIniFile.emailSubject + q
         emailBody = "-BODY " + q + aTapeFormInterface.getIniFile.emailBody + q
         attachmentString = "-ATTACH " + q + tapeFileToEmail + q
-        arguments = attachmentString
+        arguments = emailTo + " " + emailSubject + " " + emailBody + " " + attachmentString
 
         OpenNETCF.Diagnostics.Process.Start("tmail.exe", arguments)
     End Sub

@@ -32,8 +32,11 @@ Public Class Dumper
         ' Text is written as UTF-16 little-endian with no byte order mark and no line break, so
         ' callers must add their own separators.
         tmp = unicode.GetBytes(aString)
-        fs.Write(tmp, 0, unicode.GetByteCount(aString))
-        fs.Close()
+        Try
+            fs.Write(tmp, 0, unicode.GetByteCount(aString))
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
 End Class

@@ -330,12 +330,20 @@ intptr_t SETCOMPRESSIONLEVEL(intptr_t h, intptr_t sampleRate, intptr_t sampleSiz
     return put(0);
 }
 
+/* length counts the characters of the text and its terminator: length - 1 are kept. */
 intptr_t SETTEXT(intptr_t h, const char *text, intptr_t length)
 {
     tape *t = get(h);
-    (void)length;
+    size_t i = 0, chars = 0;
+    char *kept;
     if (!t) return 0;
-    set_text(t, text);
+    while (text && text[i]) {
+        if (((unsigned char)text[i] & 0xC0) != 0x80 && ++chars >= (size_t)length) break;
+        i++;
+    }
+    kept = strndup(text ? text : "", i);
+    set_text(t, kept);
+    free(kept);
     return put(0);
 }
 
