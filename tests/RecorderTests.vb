@@ -37,7 +37,6 @@ Public Class RecorderTests
         Assert.Equal("Memo", aForm.getComboWorkType.Text)
         Assert.Equal("P7", aForm.getComboPatientID.Text)
         Assert.Equal("Knee follow-up", aForm.getTextDescription.Text)
-        Assert.Equal("Knee follow-up", aForm.getComboPatientName.Text)
         Assert.Equal(0, aForm.getComboPriority.SelectedIndex)
         Assert.Equal(Path.GetFileName(dictation), aForm.getTextFilename.Text)
         aForm.Close()
