@@ -684,7 +684,7 @@ Public Class TapeGUI
     Public Sub insertFile(ByVal aFilename As String)
         Dim volumeBmpFile As String
         Dim answer As Long, priorityIndex As Long
-        Dim author As String, lengthInSeconds As Long
+        Dim lengthInSeconds As Long
 
         If Not (currentTape Is Nothing) Then
             answer = MsgBox("Do you want to close the current file?", 4, "File in Progress")
