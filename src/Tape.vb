@@ -158,14 +158,14 @@ Public Class Tape
         descr = ""
         backFile = Path.Combine(Path.GetDirectoryName(filename), "backup_" & Path.GetFileName(filename))
         userStf = initSound(filename, backFile, 1)
-        Dim htmp As IntPtr
+        Dim hWorkType As IntPtr
         Dim hPatientID As IntPtr
         Dim hDesc As IntPtr
         Dim hDate As IntPtr
         Dim hTime As IntPtr
-        htmp = getWorkType(userStf)
-        If Not htmp.Equals(IntPtr.Zero) Then
-            workType = Marshal.PtrToStringUni(htmp)
+        hWorkType = getWorkType(userStf)
+        If Not hWorkType.Equals(IntPtr.Zero) Then
+            workType = Marshal.PtrToStringUni(hWorkType)
         End If
         hPatientID = getPatientID(userStf)
         If Not hPatientID.Equals(IntPtr.Zero) Then
@@ -253,9 +253,7 @@ Public Class Tape
     End Function
 
     Public Function getSeconds() As Integer
-        Dim result As IntPtr
-        result = getTapeSeconds(userStf)
-        Return result.ToInt32()
+        Return getTapeSeconds(userStf).ToInt32()
     End Function
 
     ''' <summary>
@@ -264,10 +262,8 @@ Public Class Tape
     ''' </summary>
     Public Function getPriority() As Integer
         Dim p As Integer
-        Dim retVal As IntPtr
         If Not userStf.Equals(IntPtr.Zero) Then
-            retVal = getPriority(userStf)
-            p = retVal.ToInt32
+            p = getPriority(userStf).ToInt32
         Else
             If priority = "" Then
                 priority = "3"
@@ -307,18 +303,15 @@ Public Class Tape
     ''' Without a handle, getPriority would then report 3 for it.
     ''' </summary>
     Public Sub setPriority(ByVal aPriority As String)
-        Dim fromPriorityToDowner As IntPtr
         Dim newPriority As IntPtr
         Try
             newPriority = CInt(aPriority)
-            fromPriorityToDowner = newPriority
         Catch e As Exception
             newPriority = 2
-            fromPriorityToDowner = newPriority
         End Try
         priority = aPriority
         If Not userStf.Equals(IntPtr.Zero) Then
-            setPriority(userStf, fromPriorityToDowner)
+            setPriority(userStf, newPriority)
         End If
     End Sub
 
@@ -365,15 +358,13 @@ Public Class Tape
     End Sub
 
     Public Sub StopIt()
-        Dim temp As IntPtr
-        temp = StopTheBoard(userStf)
+        StopTheBoard(userStf)
     End Sub
 
     Public Sub Close()
-        Dim temp As IntPtr
-        temp = closeSound(userStf)
+        closeSound(userStf)
         ' Zeroing the handle turns the guarded methods into no-ops after closing.
-        userStf = New IntPtr(0)
+        userStf = IntPtr.Zero
     End Sub
 
     Public Sub setTapePosition(ByVal aPosition As Long)
@@ -388,10 +379,8 @@ Public Class Tape
     ''' doAction call, so both levels read the same value.
     ''' </summary>
     Public Function getRecordingLevel() As Integer
-        Dim iLevel As IntPtr
         If Not userStf.Equals(IntPtr.Zero) Then
-            iLevel = doAction(userStf)
-            Return iLevel.ToInt32
+            Return doAction(userStf).ToInt32
         End If
     End Function
 
@@ -400,25 +389,18 @@ Public Class Tape
     End Function
 
     Public Function getTapePosition() As Long
-        Dim seconds As IntPtr
-        seconds = getPosition(userStf)
-        Return seconds.ToInt32
+        Return getPosition(userStf).ToInt32
     End Function
 
     ''' <summary>
     ''' A negative value from doAction means the end was reached.
     ''' </summary>
     Public Function hasPlayedToTheEnd() As Boolean
-        Dim res As IntPtr
-        res = doAction(userStf)
-        Dim val As Integer = res.ToInt32
-        Return val < 0
+        Return doAction(userStf).ToInt32 < 0
     End Function
 
     Public Function GetRecordingSessionSeconds() As Integer
-        Dim seconds As IntPtr
-        seconds = GetRecordingSessionSeconds(userStf)
-        Return seconds.ToInt32()
+        Return GetRecordingSessionSeconds(userStf).ToInt32()
 
     End Function
 
@@ -427,9 +409,7 @@ Public Class Tape
     End Sub
 
     Public Function getPosition() As Long
-        Dim time As IntPtr
-        time = getPosition(userStf)
-        Return time.ToInt32()
+        Return getPosition(userStf).ToInt32()
     End Function
 
     ''' <summary>
@@ -454,9 +434,9 @@ Public Class Tape
     Public Sub SetTapeText(ByVal text As String)
         Dim spaces As Integer = authorLength - Len(defaultAuthor) + 2
         Dim fullText As String
-        Dim textLen As Long = ((authorLength + 2 + dateLength + timeLength) + (Len(text))) + 1
+        Dim textLen As Long = authorLength + 2 + dateLength + timeLength + Len(text) + 1
         If spaces > 0 Then
-            fullText = defaultAuthor & Space((authorLength - Len(defaultAuthor) + 2)) & createDate & createTime & text
+            fullText = defaultAuthor & Space(spaces) & createDate & createTime & text
         Else
             fullText = defaultAuthor & createDate & createTime & text
         End If
