@@ -1,5 +1,4 @@
 Imports System.IO
-Imports TapeInterface
 Imports System.Threading
 Imports OpenNETCF
 Imports OpenNETCF.Windows.Forms
@@ -7,7 +6,7 @@ Imports welrolix.base.TapeInterface
 
 Public Class TapeGUI
 
-#Region "constructor"
+#Region "constants"
 
     Private Const GWL_WNDPROC As Integer = -4
     Private Const MM_WOM_OPEN As Integer = &H3BB      ' waveform-audio output events
@@ -303,7 +302,7 @@ Public Class TapeGUI
                 diskFreeSpace = getFreeAudioDiskSpace()
                 If (diskFreeSpace >= 0 And diskFreeSpace <= 1) Then
                     pressStop()
-                    MsgBox("There is not enough free disk space to continue recording.", 48, "No Disk Space")
+                    MsgBox("There is not enough free disk space to continue recording.", MsgBoxStyle.Exclamation, "No Disk Space")
                 End If
             End If
         End If
@@ -682,13 +681,11 @@ Public Class TapeGUI
     End Function
 
     Public Sub insertFile(ByVal aFilename As String)
-        Dim volumeBmpFile As String
         Dim answer As Long, priorityIndex As Long
-        Dim lengthInSeconds As Long
 
         If Not (currentTape Is Nothing) Then
-            answer = MsgBox("Do you want to close the current file?", 4, "File in Progress")
-            If (answer = 7) Then
+            answer = MsgBox("Do you want to close the current file?", MsgBoxStyle.YesNo, "File in Progress")
+            If (answer = MsgBoxResult.No) Then
                 Exit Sub
             End If
             emptyRecorder()
@@ -1159,9 +1156,9 @@ Public Class TapeGUI
             ConnectionMgrDisconnect()
         End If
 
-        Dim error_message As String = Runtime.InteropServices.Marshal.PtrToStringUni(getErrorMessage)
-        If error_message <> "" Then
-            MsgDisplayer.Show(error_message)
+        Dim errorMessage As String = Runtime.InteropServices.Marshal.PtrToStringUni(getErrorMessage)
+        If errorMessage <> "" Then
+            MsgDisplayer.Show(errorMessage)
         Else
             If sendFilename <> "" Then
                 File.Delete(sendFilename)
@@ -1223,8 +1220,7 @@ Public Class TapeGUI
 
 
     Public Function isLoginSuccessful(ByVal server As String, ByVal port As String, ByVal userid As String, ByVal password As String) As Boolean
-        Dim error_message As String
-        Dim error_num As IntPtr
+        Dim errorMessage As String
         Cursor.Current = Cursors.WaitCursor
         Dim connectionMgrSuccess As Boolean = True
 
@@ -1245,12 +1241,10 @@ Public Class TapeGUI
         Loop
 
         Cursor.Current = Cursors.Default
-        error_num = getErrorMessage()
-        error_message = Runtime.InteropServices.Marshal.PtrToStringUni(error_num)
+        errorMessage = Runtime.InteropServices.Marshal.PtrToStringUni(getErrorMessage())
 
-        If error_message = "" Then
+        If errorMessage = "" Then
             'Now get the system settings
-            portNum = New IntPtr(CType(port, Integer))
             GetSystemSettingsTransaction(server, portNum, userid, password, aTapeFormInterface.getAppPath)
             Do While isTransactionDone() = False
                 Thread.Sleep(200)
@@ -1267,20 +1261,19 @@ Public Class TapeGUI
             ConnectionMgrDisconnect()
         End If
 
-        If (error_message <> "") Then
-            MsgDisplayer.Show("Cannot Login. " + error_message)
+        If (errorMessage <> "") Then
+            MsgDisplayer.Show("Cannot Login. " + errorMessage)
         Else
             If (server <> "sonnet.vendor.example") Then
                 MsgDisplayer.ShowInformation("Success!")
             End If
         End If
 
-        Return (error_message = "")
+        Return (errorMessage = "")
     End Function
 
     Public Function isCreatePortnexusUserSuccessful(ByVal server As String, ByVal port As String, ByVal userid As String) As Boolean
-        Dim error_message As String
-        Dim error_num As IntPtr
+        Dim errorMessage As String
         Cursor.Current = Cursors.WaitCursor
         Dim connectionMgrSuccess As Boolean = True
         If Me.useConnectionManager Then
@@ -1299,15 +1292,14 @@ Public Class TapeGUI
         Loop
 
         Cursor.Current = Cursors.Default
-        error_num = getErrorMessage()
-        error_message = Runtime.InteropServices.Marshal.PtrToStringUni(error_num)
+        errorMessage = Runtime.InteropServices.Marshal.PtrToStringUni(getErrorMessage())
 
         If Me.useConnectionManager Then
             ConnectionMgrDisconnect()
         End If
 
-        If (error_message <> "") Then
-            MsgDisplayer.Show("Cannot create a Sonnet user. " + error_message)
+        If (errorMessage <> "") Then
+            MsgDisplayer.Show("Cannot create a Sonnet user. " + errorMessage)
             Return False
         Else
             Return True
@@ -1342,7 +1334,7 @@ Public Class TapeGUI
         Return aTapeFormInterface.getIniFile().sonnetPort
     End Function
 
-    Public Sub DisplayJobStatusHTML(ByVal HTMLViewer1 As OpenNETCF.Windows.Forms.HTMLViewer)
+    Public Sub DisplayJobStatusHTML(ByVal aViewer As OpenNETCF.Windows.Forms.HTMLViewer)
         Dim aIniFile As IniFile = aTapeFormInterface.getIniFile()
 
         If (aIniFile.sonnetServer = "") Then
@@ -1357,8 +1349,8 @@ Public Class TapeGUI
             ConnectionMgrConnect()
         End If
         Try
-            HTMLViewer1.Clear()
-            HTMLViewer1.Source = Me.GetHTMLFromURL(aURL)
+            aViewer.Clear()
+            aViewer.Source = Me.GetHTMLFromURL(aURL)
         Catch e As System.Net.WebException
             If e.Status = System.Net.WebExceptionStatus.ProtocolError Then
                 Dim response As System.Net.HttpWebResponse = CType(e.Response, System.Net.HttpWebResponse)
@@ -1464,7 +1456,6 @@ Public Class TapeGUI
         Dim remainder As Long
         Dim minuteString As String
         Dim secondString As String
-        Dim entiretyString As String
 
         minutes = Fix(seconds / 60)
         remainder = seconds Mod 60
@@ -1481,9 +1472,7 @@ Public Class TapeGUI
             secondString = FormatNumber(remainder, 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
         End If
 
-        entiretyString = minuteString + ":" + secondString
-
-        Return entiretyString
+        Return minuteString + ":" + secondString
     End Function
 
     Private Function overdubTapeLength(ByVal aTape As Tape, ByVal isInsertAudio As Boolean) As String
@@ -1525,9 +1514,8 @@ Public Class TapeGUI
         Else
             selectedPriority = 3 'Set the priority to 3 if there are no priorities to select.
         End If
-        Dim selectedPriorityAdjustedForOneIndexing As Long = selectedPriority
-        If (Me.currentTape IsNot Nothing And (selectedPriorityAdjustedForOneIndexing >= 1 And selectedPriorityAdjustedForOneIndexing <= numberOfPriorities)) Then
-            Me.currentTape.setPriority(selectedPriorityAdjustedForOneIndexing)
+        If (Me.currentTape IsNot Nothing And (selectedPriority >= 1 And selectedPriority <= numberOfPriorities)) Then
+            Me.currentTape.setPriority(selectedPriority)
         End If
     End Sub
 
