@@ -188,7 +188,6 @@ Public Class IniFile
     Public Function getIniFileValue(ByVal sectionName As String, _
         ByVal parameterName As String, ByVal defaultValue As String) As String
 
-        Dim lineString As String
         Dim returnValue As String
         Dim sectionHeader As String
         Dim cLine As String
@@ -271,9 +270,7 @@ Public Class IniFile
         Try
             Dim res As IntPtr = getOwnerData()
             If Not res.Equals(0) Then
-                Dim firstName As String
-                firstName = Marshal.PtrToStringUni(res)
-                Return firstName
+                Return Marshal.PtrToStringUni(res)
             Else
                 Return "no name"
             End If
@@ -316,10 +313,7 @@ Public Class IniFile
         ' Side files are numbered from 0 (WorkType0=...). The main INI is numbered from 1
         ' (WorkType1=...), matching what writeIniFile writes.
         workTypeFile = appPath + "\" + WORK_TYPE_FILENAME
-        Dim wFile As New FileInfo(workTypeFile)
-        Dim wBool As Boolean = wFile.Exists
-
-        If wBool = True Then
+        If File.Exists(workTypeFile) Then
             Dim origFile As String = iniFile
             iniFile = workTypeFile
             Dim i As Integer
@@ -371,9 +365,7 @@ Public Class IniFile
         numberOfPriorities = 0
 
         priorityFile = appPath + "\" + PRIORITY_FILENAME
-        Dim pFile As New FileInfo(priorityFile)
-        Dim pBool As Boolean = pFile.Exists
-        If pBool = True Then
+        If File.Exists(priorityFile) Then
             Dim origFile As String = iniFile
             iniFile = priorityFile
             Dim i As Integer
@@ -472,11 +464,11 @@ Public Class IniFile
             End If
 
             ' A missing value gives Nothing, which VB treats as equal to "" in the caller's test.
-            Dim rvArray As String = regKey.GetValue(AUDIO_DIR)
+            Dim audioDir As String = regKey.GetValue(AUDIO_DIR)
 
 
             regKey.Close()
-            Return rvArray
+            Return audioDir
         Catch ex As Exception
             Return "\Program Files\Opus\audio"
         End Try
@@ -782,7 +774,6 @@ Public Class IniFile
         Dim i As Integer
         '   Open a StreamWriter to the file
         Dim sw As StreamWriter = New StreamWriter(iniFile)
-        Dim str As String
         ' Used to create the ini buffer
         setupIniParameters()
 
@@ -800,25 +791,19 @@ Public Class IniFile
         ' The side file itself is not updated and still takes precedence on the next load.
         For i = 0 To MAX_WORK_TYPES - 1
             If workType(i) <> "" And numberOfWorkTypes > 0 Then
-                Dim thisWorkType As String = workType(i)
-                str = WORK_TYPE & CStr(i + 1) & "=" & thisWorkType
-                sw.WriteLine(str)
+                sw.WriteLine(WORK_TYPE & CStr(i + 1) & "=" & workType(i))
             End If
         Next
 
         For i = 0 To MAX_PATIENT_IDS - 1
             If patientIDS(i) <> "" Then
-                Dim thisPatientID As String = patientIDS(i)
-                str = PATIENT_ID & CStr(i + 1) & "=" & thisPatientID
-                sw.WriteLine(str)
+                sw.WriteLine(PATIENT_ID & CStr(i + 1) & "=" & patientIDS(i))
             End If
         Next
 
         For i = 0 To MAX_PRIORITIES - 1
             If priorities(i) <> "" Then
-                Dim thisPriority As String = priorities(i)
-                str = PRIORITY & CStr(i + 1) & "=" & thisPriority
-                sw.WriteLine(str)
+                sw.WriteLine(PRIORITY & CStr(i + 1) & "=" & priorities(i))
             End If
         Next
         sw.Close()
@@ -833,10 +818,7 @@ Public Class IniFile
         Dim patientFile As String
 
         patientFile = appPath & "\" & PATIENT_FILENAME
-        Dim wFile As New FileInfo(patientFile)
-        Dim wBool As Boolean = wFile.Exists
-
-        If wBool = True Then
+        If File.Exists(patientFile) Then
             Dim origFile As String = iniFile
             iniFile = patientFile
             Dim patientI As Integer
