@@ -13,8 +13,8 @@ Public Class PhoneNumber
             dc.Store()
             Dim dwVersion As Integer = tapiObj.NegotiateVersion(i)
             Dim resultC As Integer = OpenNETCF.Tapi.NativeTapi.lineGetDevCaps(tapiObj.hLineApp, i, dwVersion, 0, dc.Data)
-            If resultC >= 0 Or resultC = -2147483571 Then
-                If resultC = -2147483571 Then
+            If resultC >= 0 Or resultC = OpenNETCF.Tapi.NativeTapi.LINEERR_STRUCTURETOOSMALL Then
+                If resultC = OpenNETCF.Tapi.NativeTapi.LINEERR_STRUCTURETOOSMALL Then
                     dc.Data = New Byte(dc.dwNeededSize) {}
                     resultC = OpenNETCF.Tapi.NativeTapi.lineGetDevCaps(tapiObj.hLineApp, i, dwVersion, 0, dc.Data)
                 End If

@@ -173,11 +173,11 @@ Public Class SendQueue
         Dim arraySize As Integer
         SyncLock entryQueue.SyncRoot   'get lock on queue
             If entryQueue.Count > 0 Or (Not queueEntryInProgress Is Nothing) Then
-                arraySize = CType(entryQueue.Count - 1, Integer)
+                arraySize = entryQueue.Count - 1
                 If queueEntryInProgress Is Nothing = False Then
                     arraySize = arraySize + 1
                 End If
-                ReDim sendQueueEntries(CType(arraySize, Integer))
+                ReDim sendQueueEntries(arraySize)
                 If (queueEntryInProgress IsNot Nothing) Then
                     sendQueueEntries(0) = queueEntryInProgress
                     If entryQueue.Count > 0 Then
@@ -196,7 +196,7 @@ Public Class SendQueue
     End Function
 
     Public Function getProgressPercent() As Integer
-        Return (CType(getPercentDone(), IntPtr)).ToInt32
+        Return getPercentDone().ToInt32
     End Function
 
     Public Function sendToSonnetDone(ByVal aTape As Tape) As String
@@ -211,16 +211,16 @@ Public Class SendQueue
 
     Private Function queueHasEntriesToSend(ByVal waitTime As Integer) As Boolean
         Dim queueSize As Integer
-        Dim tmpArray As Array
+        Dim queuedEntries As Array
         SyncLock entryQueue.SyncRoot
             queueSize = entryQueue.Count
         End SyncLock
         If queueSize <> 0 Then
             SyncLock entryQueue.SyncRoot
-                tmpArray = entryQueue.ToArray
+                queuedEntries = entryQueue.ToArray
             End SyncLock
             Dim entry As SendQueueEntry
-            For Each entry In tmpArray
+            For Each entry In queuedEntries
                 If entry.errorMessage = "" Then
                     Return True
                 End If
@@ -277,8 +277,7 @@ Public Class SendQueue
     End Sub
 
     Public Function getSendStatusText() As String
-        Dim returnString As String = "Sending Dictation " + CType(itemNumberBeingSent, String) + " of " + CType(numItemsInQueue, String)
-        Return returnString
+        Return "Sending Dictation " + CType(itemNumberBeingSent, String) + " of " + CType(numItemsInQueue, String)
     End Function
 
     Public Function isQueueSending() As Boolean
@@ -286,7 +285,7 @@ Public Class SendQueue
     End Function
 
     Private Sub addMessageToLog(ByVal aMessage As String)
-        Dim messageLog As String = CType(aTapeGUI.getAppPath + "\messages.txt", String)
+        Dim messageLog As String = aTapeGUI.getAppPath + "\messages.txt"
         Dim fs As New FileStream(messageLog, FileMode.Append, FileAccess.Write)
         ' Create an Encoding object
         Dim UniEncoding As New Text.UnicodeEncoding()

@@ -37,12 +37,8 @@ Public Class VolumeAdjuster
 
         Dim errorMessage As String
         Try
-            Dim preturnValue As IntPtr
-            Dim volptr As IntPtr
             ' The percent travels as the IntPtr's value, not as a pointer to memory.
-            volptr = New IntPtr(v)
-            preturnValue = SetMicVolume(volptr)
-            errorCode = preturnValue.ToInt32
+            errorCode = SetMicVolume(New IntPtr(v)).ToInt32
             If (errorCode <> OK) Then
                 If (errorCode = NO_MIXER_DEVICES) Then
                     errorMessage = "This device does not support volume adjustments."
@@ -70,11 +66,8 @@ Public Class VolumeAdjuster
     End Sub
 
     Public Function canAdjustVolume() As Boolean
-        Dim preturnValue As IntPtr
-        preturnValue = numMixerDevices()
-        Dim i As Integer = preturnValue.ToInt32
         ' True only when the native side reports at least one mixer device.
-        Return (i > 0)
+        Return numMixerDevices().ToInt32 > 0
     End Function
 
 End Class

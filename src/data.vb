@@ -7,8 +7,6 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports System.Drawing
 
-Imports OpenNETCF.Threading
-Imports OpenNETCF.IO
 Imports System.Runtime.InteropServices
 
 ''' <summary>
@@ -66,7 +64,6 @@ Public Class DeviceID
     Public Shared Function GetDeviceID() As String
         Dim fRet As Boolean
         Dim returnCode As Integer
-        Dim bytesReturned As Integer
         ' Twenty bytes hold only the five Int32 header fields. If the driver needs more room it
         ' fails with ERROR_INSUFFICIENT_BUFFER and writes the real size into the first four bytes.
         Dim outputBuffer(19) As Byte
