@@ -4,10 +4,8 @@ Public Class PhoneNumber
     Public Function getPhoneNumber() As String
         Dim tapiObj As New OpenNETCF.Tapi.Tapi
         tapiObj.Initialize()
-        Dim CEMobilePhone As Integer = -1
-        Dim CEDeviceHash As New Hashtable
         Dim i As Integer = 0
-        Dim tmpPhoneFromTAPI As String = ""
+        Dim lineAddress As String = ""
         For i = 0 To tapiObj.NumDevices - 1
             Dim dc As OpenNETCF.Tapi.LINEDEVCAPS = New OpenNETCF.Tapi.LINEDEVCAPS(1024)
             dc.Store()
@@ -22,22 +20,20 @@ Public Class PhoneNumber
                 If (dc Is Nothing = False) And (dc.ProviderName = "Cellular TAPI Service Provider") Then
                     Dim ac As OpenNETCF.Tapi.LINEADDRESSCAPS = New OpenNETCF.Tapi.LINEADDRESSCAPS(1024)
                     ac.Store()
-                    Dim resultA As Integer = OpenNETCF.Tapi.NativeTapi.lineGetAddressCaps(tapiObj.hLineApp, i, 0, dwVersion, 0, ac.Data)
+                    OpenNETCF.Tapi.NativeTapi.lineGetAddressCaps(tapiObj.hLineApp, i, 0, dwVersion, 0, ac.Data)
                     ac.Load()
-                    tmpPhoneFromTAPI = System.Text.Encoding.Unicode.GetString(ac.Data, ac.dwAddressOffset, ac.dwAddressSize)
-                    ac = Nothing
-                    CEMobilePhone = i
+                    lineAddress = System.Text.Encoding.Unicode.GetString(ac.Data, ac.dwAddressOffset, ac.dwAddressSize)
                     Exit For
                 End If
             End If
         Next
         tapiObj.Shutdown()
-        Dim strRetVal As String = ""
-        For i = 0 To tmpPhoneFromTAPI.Length - 1
-            If Char.IsDigit(tmpPhoneFromTAPI(i)) Then
-                strRetVal = strRetVal + tmpPhoneFromTAPI(i)
+        Dim phoneDigits As String = ""
+        For i = 0 To lineAddress.Length - 1
+            If Char.IsDigit(lineAddress(i)) Then
+                phoneDigits = phoneDigits + lineAddress(i)
             End If
         Next
-        Return strRetVal
+        Return phoneDigits
     End Function
 End Class

@@ -1046,7 +1046,6 @@ Public Class TapeGUI
         Dim newTape As Tape
         Dim tapeLengthInSeconds As Int32 = aSlider.max
         Dim xfrLengthInBytes As Int32
-        Dim remoteDeleteTape As Boolean
 
         'Create tape object to hold tape information
         Dim workType As String
@@ -1080,7 +1079,6 @@ Public Class TapeGUI
             Return False
         Else
             xfrLengthInBytes = CType((New FileInfo(Me.sendFilename)).Length, Integer)
-            remoteDeleteTape = True
         End If
 
         'Create tape object
@@ -1477,13 +1475,9 @@ Public Class TapeGUI
 
     Private Function overdubTapeLength(ByVal aTape As Tape, ByVal isInsertAudio As Boolean) As String
         Dim overDubLengthInSeconds As Long
-        Dim value As Long = aSlider.value
         Dim previousMax As Long = Me.aSlider.max
         aSlider.setSliderMax(aTape.getSeconds)
         overDubLengthInSeconds = Me.IncrementalChangeOnRecordingSessionLength(aTape)
-        If overDubLengthInSeconds > 0 Then
-            value = 1
-        End If
         'If slider is in the Following mode, always show the maximum value.
         If Not isInsertAudio And (Me.aSlider.max > previousMax Or Me.aSlider.lockToMax) Then
             Me.aSlider.lockToMax = True
