@@ -215,7 +215,7 @@ Public Class RecorderForm
     End Function
 
     ''' <summary>
-    ''' A small modal dialog with one text box a caption. Returns the texts, or Nothing when
+    ''' A small modal dialog with one text box per caption. Returns the texts, or Nothing when
     ''' cancelled.
     ''' </summary>
     Private Shared Function askFields(ByVal title As String, ByVal okText As String, ByVal captions As String(), ByVal values As String()) As String()
