@@ -129,15 +129,9 @@ Public Class SendQueue
                             End If
                         End If
                     End If
-                    SyncLock entryQueue.SyncRoot
-                        queueEntryInProgress = Nothing
-                    End SyncLock
-                Else
-                    SyncLock entryQueue.SyncRoot
-                        queueEntryInProgress = Nothing
-                    End SyncLock
                 End If
                 SyncLock entryQueue.SyncRoot
+                    queueEntryInProgress = Nothing
                     numItemsInQueue = numItemsInQueue - 1
                 End SyncLock
             End While
